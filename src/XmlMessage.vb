@@ -28,6 +28,8 @@ Public Class XmlMessage
         Unknown
         Request = 1
         Response = 2
+        GlobalIn
+        GlobalOut
     End Enum
 
 #End Region
