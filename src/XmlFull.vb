@@ -527,16 +527,15 @@ Public Class XmlFull
                 If Me.AttributeExists(sElement, sAttribute) Then
                     For Each Data In arrMsgData
                         If sAttribute = Data.Name And sElement = Data.Element Then
-                            ' Only this update path passes the value through
-                            ' GeneralConvert.Str2Xml; a new attribute added by AddAttribute is
-                            ' stored as given.
+                            ' Both this update path and the add path below pass the value
+                            ' through GeneralConvert.Str2Xml.
                             Data.Data = GeneralConvert.Str2Xml(sValue)
                             Return True
                         End If
                     Next
                     Return False
                 Else
-                    Return AddAttribute(sElement, sAttribute, sValue)
+                    Return AddAttribute(sElement, sAttribute, GeneralConvert.Str2Xml(sValue))
                 End If
             End If
         Catch
@@ -710,6 +709,8 @@ Public Class XmlFull
                 Return "xEMVOpen" & sDir
             Case XmlMessage.eCommand.Identification
                 Return "xMgsIdentification" & sDir
+            Case XmlMessage.eCommand.Transaction
+                Return "xMgsTransaction" & sDir
             Case XmlMessage.eCommand.Unknown
                 Return ""
         End Select
