@@ -146,7 +146,7 @@ Public Class XmlFull
                     bRes = oMessage.MoveToFirstAttribute
                     Do While bRes
                         Dim NewData As New XmlData
-                        NewData.Data = oMessage.Value
+                        NewData.Data = GeneralConvert.Str2Xml(oMessage.Value)
                         NewData.Name = oMessage.Name
                         NewData.Element = sElement
                         ' Each attribute grows the array by one, keeping document order, which
@@ -602,8 +602,8 @@ Public Class XmlFull
                 ' Each call appends another pair rather than replacing the earlier one.
                 If iDirection = XmlMessage.eDirection.Response Then
                     ReDim Preserve arrMsgData(arrMsgData.Length + 1)
-                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("EftTrailer", "CompletionCode", sCompletionCode)
-                    arrMsgData(UBound(arrMsgData)) = New XmlData("EftTrailer", "CompletionMessage", sCompletionMessage)
+                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("EftTrailer", "CompletionCode", GeneralConvert.Str2Xml(sCompletionCode))
+                    arrMsgData(UBound(arrMsgData)) = New XmlData("EftTrailer", "CompletionMessage", GeneralConvert.Str2Xml(sCompletionMessage))
                 Else
                     Return False
                 End If
@@ -631,9 +631,9 @@ Public Class XmlFull
                     ' UsageMethod is written first because GetMultiElement starts a new Usage
                     ' element at each UsageMethod; the next two attributes join the element it
                     ' starts.
-                    arrMsgData(UBound(arrMsgData) - 2) = New XmlData("Usage", "UsageMethod", UsageMethod)
-                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("Usage", "ApplicationName", ApplicationName)
-                    arrMsgData(UBound(arrMsgData)) = New XmlData("Usage", "UsageIsPayment", UsageIsPayment)
+                    arrMsgData(UBound(arrMsgData) - 2) = New XmlData("Usage", "UsageMethod", GeneralConvert.Str2Xml(UsageMethod))
+                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("Usage", "ApplicationName", GeneralConvert.Str2Xml(ApplicationName))
+                    arrMsgData(UBound(arrMsgData)) = New XmlData("Usage", "UsageIsPayment", GeneralConvert.Str2Xml(UsageIsPayment))
                 Else
                     Return False
                 End If
@@ -656,8 +656,8 @@ Public Class XmlFull
                     ReDim Preserve arrMsgData(arrMsgData.Length + 1)
                     ' ButtonID is written first because GetMultiElement starts a new Button
                     ' element at each ButtonID.
-                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("Button", "ButtonID", ButtonID)
-                    arrMsgData(UBound(arrMsgData)) = New XmlData("Button", "ButtonText", ButtonText)
+                    arrMsgData(UBound(arrMsgData) - 1) = New XmlData("Button", "ButtonID", GeneralConvert.Str2Xml(ButtonID))
+                    arrMsgData(UBound(arrMsgData)) = New XmlData("Button", "ButtonText", GeneralConvert.Str2Xml(ButtonText))
                 Else
                     Return False
                 End If
@@ -770,12 +770,13 @@ Public Class XmlFull
             If sElement = Data.Element Then
                 If bDebug = True Then
                     Select Case sElement
-                        Case "EftData"
-                            ' In debug output only these two attribute names under EftData are
-                            ' replaced by fixed text. Every other element and name is written in
-                            ' full.
+                        Case "EftData", "PosData"
+                            ' In debug output the card data and input text under EftData and
+                            ' PosData are replaced by fixed text. Every other element and name is
+                            ' written in full.
                             Select Case Data.Name
-                                Case "Track2EquivalentData", "InputText"
+                                Case "Track2EquivalentData", "InputText", "Pan", "CardNumber", "TrackData", _
+                                     "CardTrack1Data", "CardTrack2Data", "CardTrack3Data"
                                     sTmp.Append(Data.Name & "=")
                                     sTmp.Append("""REMOVED FROM TRACE FILE BY PA DSS"" ")
                                 Case Else
@@ -788,8 +789,8 @@ Public Class XmlFull
                     End Select
                 Else
                     sTmp.Append(Data.Name & "=")
-                    ' Values are placed between double quotes exactly as stored; nothing here
-                    ' escapes them.
+                    ' Values are placed between double quotes exactly as stored; they are stored
+                    ' already escaped by GeneralConvert.Str2Xml.
                     sTmp.Append("""" & Data.Data & """ ")
                 End If
             End If

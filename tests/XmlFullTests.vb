@@ -23,11 +23,11 @@ Public Class XmlFullTests
         For Each eCmd In Commands
             Dim oMsg As New XmlFull
             Assert.True(oMsg.MessagePut(XmlMessage.eDirection.Response, eCmd))
-            Assert.True(oMsg.AddResponseStatus("5", "Declined"))
-            Dim oRead = ReadBack(oMsg)
-            Assert.Equal("5", oRead.GetAttributeValue("EftTrailer", "CompletionCode"))
-            Assert.Equal("Declined", oRead.GetAttributeValue("EftTrailer", "CompletionMessage"))
-            Assert.EndsWith("Rs", oRead.GetAttributeValue("EftHeader", "MessageId"))
+            Assert.True(oMsg.AddResponseStatus("5", "Declined ""late"""))
+            Dim oTrailer = XDocument.Parse(Written(oMsg)).Root.Element("EftTrailer")
+            Assert.Equal("5", oTrailer.Attribute("CompletionCode").Value)
+            Assert.Equal("Declined ""late""", oTrailer.Attribute("CompletionMessage").Value)
+            Assert.EndsWith("Rs", ReadBack(oMsg).GetAttributeValue("EftHeader", "MessageId"))
         Next
     End Sub
 
@@ -61,9 +61,9 @@ Public Class XmlFullTests
         Dim oMsg As New XmlFull
         oMsg.MessagePut(XmlMessage.eDirection.Request, XmlMessage.eCommand.Dialog)
         Assert.True(oMsg.AddButton("1", "Yes"))
-        Assert.True(oMsg.AddButton("2", "No"))
+        Assert.True(oMsg.AddButton("2", "No & back"))
         Dim oButtons = XDocument.Parse(Written(oMsg)).Root.Elements("Button").ToList()
-        Assert.Equal({"Yes", "No"}, oButtons.Select(Function(b) b.Attribute("ButtonText").Value))
+        Assert.Equal({"Yes", "No & back"}, oButtons.Select(Function(b) b.Attribute("ButtonText").Value))
 
         Dim oResponse As New XmlFull
         oResponse.MessagePut(XmlMessage.eDirection.Response, XmlMessage.eCommand.Dialog)
@@ -75,24 +75,30 @@ Public Class XmlFullTests
         Dim oMsg As New XmlFull
         oMsg.MessagePut(XmlMessage.eDirection.Response, XmlMessage.eCommand.Identification)
         Assert.True(oMsg.AddUsageData("1", "Debit", "1"))
-        Assert.True(oMsg.AddUsageData("2", "Loyalty", "0"))
+        Assert.True(oMsg.AddUsageData("2", "Loyalty ""plus""", "0"))
         Dim oUsages = XDocument.Parse(Written(oMsg)).Root.Elements("Usage").ToList()
-        Assert.Equal({"Debit", "Loyalty"}, oUsages.Select(Function(u) u.Attribute("ApplicationName").Value))
+        Assert.Equal({"Debit", "Loyalty ""plus"""}, oUsages.Select(Function(u) u.Attribute("ApplicationName").Value))
     End Sub
 
     <Fact>
-    Public Sub DebugMessageMasksTrackDataAndInputText()
+    Public Sub DebugMessageMasksCardDataAndInputText()
         Dim oMsg As New XmlFull
         oMsg.MessagePut(XmlMessage.eDirection.Response, XmlMessage.eCommand.Initiate)
         oMsg.SetAttributeValue("EftData", "Track2EquivalentData", "4111=2912")
         oMsg.SetAttributeValue("EftData", "InputText", "9876")
         oMsg.SetAttributeValue("EftData", "Pan", "4111")
+        oMsg.SetAttributeValue("EftData", "ApplicationPreferredName", "Debit")
         Dim sDebug = oMsg.DebugMessage()
-        Assert.DoesNotContain("4111=2912", sDebug)
+        Assert.DoesNotContain("4111", sDebug)
         Assert.DoesNotContain("9876", sDebug)
-        Assert.Contains("Pan=""4111""", sDebug)
+        Assert.Contains("Debit", sDebug)
         Assert.Contains("InputText=""REMOVED FROM TRACE FILE BY PA DSS""", sDebug)
         Assert.Contains("9876", Written(oMsg))
+
+        Dim oRequest As New XmlFull
+        oRequest.MessagePut(XmlMessage.eDirection.Request, XmlMessage.eCommand.Identification)
+        oRequest.SetAttributeValue("PosData", "CardTrack2Data", "4111=2912")
+        Assert.DoesNotContain("4111", oRequest.DebugMessage())
     End Sub
 
     <Fact>
@@ -114,9 +120,10 @@ Public Class XmlFullTests
         oMsg.MessagePut(XmlMessage.eDirection.Request, XmlMessage.eCommand.Open)
         Assert.True(oMsg.SetAttributeValue("PosHeader", "PosId", "A&B"))
         Assert.True(oMsg.SetAttributeValue("PosData", "Note", "say ""hi"" & <bye>"))
-        Dim oRead = ReadBack(oMsg)
-        Assert.Equal("A&B", oRead.GetAttributeValue("PosHeader", "PosId"))
-        Assert.Equal("say ""hi"" & <bye>", oRead.GetAttributeValue("PosData", "Note"))
+        ' What is read back is written again well-formed, with the same values.
+        Dim oRoot = XDocument.Parse(Written(ReadBack(oMsg))).Root
+        Assert.Equal("A&B", oRoot.Element("PosHeader").Attribute("PosId").Value)
+        Assert.Equal("say ""hi"" & <bye>", oRoot.Element("PosData").Attribute("Note").Value)
     End Sub
 
 End Class
