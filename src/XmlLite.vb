@@ -128,7 +128,6 @@ Public Class XmlLite
             ' encoding also become records. MessageGet never writes them because it only emits the
             ' fixed element names.
             While oMessage.Read()              'read all information from the data message
-                oMessage.Name.ToUpper()
                 Dim sElementName As String = oMessage.Name
                 Dim bFirstAttribute As Boolean 'search a element
 
