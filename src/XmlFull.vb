@@ -719,12 +719,12 @@ Public Class XmlFull
     'get command from data part of class
     Private Function GetMsgCommand() As XmlMessage.eCommand
         Try
-            Dim Tmp As String
+            Dim sMessageId As String
             Select Case iDirection
                 Case XmlMessage.eDirection.Request
-                    Tmp = GetAttributeValue("PosHeader", "MessageId")
+                    sMessageId = GetAttributeValue("PosHeader", "MessageId")
                 Case XmlMessage.eDirection.Response
-                    Tmp = GetAttributeValue("EftHeader", "MessageId")
+                    sMessageId = GetAttributeValue("EftHeader", "MessageId")
                 Case Else
                     ' This also sets iCmd as well as returning Unknown.
                     iCmd = XmlMessage.eCommand.Unknown
@@ -734,23 +734,23 @@ Public Class XmlFull
             ' Keywords are matched as case-insensitive substrings of MessageId, and the first hit
             ' wins, so the order of these tests decides the result. For example, "xEMVOpenRq"
             ' gives Open, and an id containing both "open" and "transaction" would also give Open.
-            If InStr(Tmp, "open", CompareMethod.Text) <> 0 Then
+            If InStr(sMessageId, "open", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Open
-            ElseIf InStr(Tmp, "close", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "close", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Close
-            ElseIf InStr(Tmp, "initiate", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "initiate", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Initiate
-            ElseIf InStr(Tmp, "continue", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "continue", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Continue
-            ElseIf InStr(Tmp, "complete", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "complete", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Complete
-            ElseIf InStr(Tmp, "control", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "control", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Control
-            ElseIf InStr(Tmp, "dialog", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "dialog", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Dialog
-            ElseIf InStr(Tmp, "identification", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "identification", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Identification
-            ElseIf InStr(Tmp, "transaction", CompareMethod.Text) <> 0 Then
+            ElseIf InStr(sMessageId, "transaction", CompareMethod.Text) <> 0 Then
                 Return XmlMessage.eCommand.Transaction
             End If
 
